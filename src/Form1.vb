@@ -1,0 +1,492 @@
+Imports Microsoft.SqlServer
+
+
+''' <summary>
+''' Runs a single backup or restore, chosen by command-line switches, when the window is first
+''' shown, and then closes. All work runs on the UI thread.
+''' </summary>
+Public Class Form1
+
+	Private ServerName As String
+	Private DatabaseName As String
+	Private FileName As String
+	Private BackingUp As Boolean
+	Private Restoring As Boolean
+	Private ServerVersion As String
+
+	Public Sub PerformBackup()
+		Dim k As Integer
+		Dim myStr() As String
+		Dim j1 As Integer
+		Dim j2 As Integer
+
+		j1 = 0
+		j2 = 0
+
+		ServerName = ""
+		DatabaseName = ""
+		FileName = ""
+		' With no /v switch, the SQL-DMO path is used. Any version other than 2000, 2008 or 2012
+		' passes the checks below but does nothing.
+		ServerVersion = "2000"
+		BackingUp = False
+		Restoring = False
+
+		' Arguments are split on single spaces, so a value cannot contain a space. Repeated spaces
+		' give empty tokens, which the empty Case ignores.
+		myStr = Split(Command(), " ")
+		For k = LBound(myStr) To UBound(myStr)
+			' Switches are matched case-insensitively.
+			Select Case LCase(myStr(k))
+				Case "/f"
+					' When the switch is the last token, k is not advanced, so the check below
+					' sees the switch itself and also reports the value as invalid. The field
+					' stays unchanged.
+					If k = UBound(myStr) Then
+						MsgBox("Backup file name was not specified (/f)")
+					Else
+						' Advancing the loop variable makes the next pass skip the value token.
+						k = k + 1
+					End If
+					' A value starting with - or / is taken to be another switch and is rejected.
+					' The field keeps its earlier value.
+					If Strings.Left(myStr(k), 1) = "-" Or Strings.Left(myStr(k), 1) = "/" Then
+						MsgBox("Invalid filename")
+					Else
+						FileName = myStr(k)
+					End If
+				Case "/s"
+					If k = UBound(myStr) Then
+						MsgBox("Server name was not specified (/s)")
+					Else
+						k = k + 1
+					End If
+					If Strings.Left(myStr(k), 1) = "-" Or Strings.Left(myStr(k), 1) = "/" Then
+						MsgBox("Invalid server name")
+					Else
+						ServerName = myStr(k)
+					End If
+				Case "/d"
+					If k = UBound(myStr) Then
+						MsgBox("Database name was not specified (/d)")
+					Else
+						k = k + 1
+					End If
+					If Strings.Left(myStr(k), 1) = "-" Or Strings.Left(myStr(k), 1) = "/" Then
+						MsgBox("Invalid database name")
+					Else
+						DatabaseName = myStr(k)
+					End If
+				Case "/v"
+					If k = UBound(myStr) Then
+						MsgBox("Version was not specified (/v)")
+					Else
+						k = k + 1
+					End If
+					If Strings.Left(myStr(k), 1) = "-" Or Strings.Left(myStr(k), 1) = "/" Then
+						MsgBox("Invalid version number")
+					Else
+						ServerVersion = myStr(k)
+					End If
+				Case "/b"
+					BackingUp = True
+				Case "/r"
+					Restoring = True
+				Case ""
+				Case Else
+					MsgBox("Invalid argument: " & myStr(k))
+			End Select
+		Next k
+
+		' Only the first missing item is reported. Execution continues, and the guards below stop
+		' any work.
+		If ServerName = "" Then
+			MsgBox("Server name was not specified (/s)")
+		ElseIf DatabaseName = "" Then
+			MsgBox("Database name was not specified (/d)")
+		ElseIf FileName = "" Then
+			MsgBox("Backup file name was not specified (/f)")
+		ElseIf Not BackingUp And Not Restoring Then
+			MsgBox("Operation was not specified (/b for backup or /r for restore)")
+		End If
+
+		' If both /b and /r are given, the backup runs first and the restore follows against the
+		' same file.
+		If ServerName <> "" And DatabaseName <> "" And FileName <> "" And BackingUp Then
+			If ServerVersion = "2000" Then
+				Try
+					Me.Text = "Database Backup: " & DatabaseName
+					' DoEvents repaints the caption, because the blocking call that follows keeps
+					' the message loop from running.
+					System.Windows.Forms.Application.DoEvents()
+
+					Dim s As New SQLDMO.SQLServer2Class
+					Dim objBackup As New SQLDMO.Backup2
+					Dim db As SQLDMO.Database2
+
+					s.LoginSecure = False
+					s.Connect(ServerName, "backup_user", "YOUR_PASSWORD")
+
+					OperationText.Text = "Server: " & s.Name
+					System.Windows.Forms.Application.DoEvents()
+
+					db = s.Databases.Item(DatabaseName)
+
+					OperationText.Text = "Database: " & db.Name
+					System.Windows.Forms.Application.DoEvents()
+
+					Dim CPContainer As System.Runtime.InteropServices.UCOMIConnectionPointContainer
+					Dim CPoint As System.Runtime.InteropServices.UCOMIConnectionPoint
+					Dim CPGuid As System.Guid
+					Dim CPCookie As Integer
+					Dim backupComplete As BackupSink
+
+					' The assignment queries the DMO object for its connection-point interface.
+					' Advise routes progress events to the sink while SQLBackup runs, and the
+					' cookie it returns is required by Unadvise.
+					CPContainer = objBackup
+					backupComplete = New BackupSink()
+					CPGuid = New System.Guid("10021F09-E260-11CF-AE68-00AA004A34D5")
+					CPContainer.FindConnectionPoint(CPGuid, CPoint)
+					CPoint.Advise(backupComplete, CPCookie)
+
+					objBackup.Database = db.Name
+					objBackup.Files = FileName
+					' Raises a progress event for every 1 percent of completion.
+					objBackup.PercentCompleteNotification = 1
+
+					objBackup.SQLBackup(s)
+
+					CPoint.Unadvise(CPCookie)
+
+					CPoint = Nothing
+					CPContainer = Nothing
+					backupComplete = Nothing
+
+					s.DisConnect()
+
+					objBackup = Nothing
+					s = Nothing
+
+				Catch ex As System.Runtime.InteropServices.COMException
+					OperationText.Text = "Exception Error: " & ex.Message
+					System.Windows.Forms.Application.DoEvents()
+					MsgBox("Exception Error: " & ex.Message)
+				Catch ex As Exception
+					OperationText.Text = "Exception Error: " & ex.Message
+					System.Windows.Forms.Application.DoEvents()
+					MsgBox("Exception Error: " & ex.Message)
+				End Try
+			ElseIf ServerVersion = "2008" Then
+				Try
+					Me.Text = "Database Backup: " & DatabaseName
+					System.Windows.Forms.Application.DoEvents()
+
+					Dim s As Microsoft.SqlServer.Management.Smo.Server
+					s = New Microsoft.SqlServer.Management.Smo.Server(ServerName)
+					' SMO takes these timeouts in seconds, so 100000 allows about 27.8 hours for a
+					' long backup or restore.
+					s.ConnectionContext.StatementTimeout = 100000
+					s.ConnectionContext.ConnectTimeout = 100000
+					s.ConnectionContext.LoginSecure = False
+					s.ConnectionContext.Login = "backup_user"
+					s.ConnectionContext.Password = "YOUR_PASSWORD"
+					s.ConnectionContext.Connect()
+					Dim sqlBackup8 As New Microsoft.SqlServer.Management.Smo.Backup
+					sqlBackup8.Devices.AddDevice(FileName, Microsoft.SqlServer.Management.Smo.DeviceType.File)
+					sqlBackup8.Database = DatabaseName
+					sqlBackup8.Action = Microsoft.SqlServer.Management.Smo.BackupActionType.Database
+					' Initialize overwrites any backup sets already in the file instead of
+					' appending to them.
+					sqlBackup8.Initialize = True
+					sqlBackup8.PercentCompleteNotification = 1
+
+					' The handler must be attached before SqlBackup, because that call blocks
+					' until the backup finishes.
+					AddHandler sqlBackup8.PercentComplete, AddressOf PercentComplete2008Backup
+					sqlBackup8.SqlBackup(s)
+
+				Catch ex As Exception
+					OperationText.Text = "Exception Error: " & ex.Message
+					System.Windows.Forms.Application.DoEvents()
+					MsgBox("Exception Error: " & ex.Message)
+				End Try
+			ElseIf ServerVersion = "2012" Then
+				Try
+					Me.Text = "Database Backup: " & DatabaseName
+					System.Windows.Forms.Application.DoEvents()
+
+					Dim s As Microsoft.SqlServer.Management.Smo.Server
+					s = New Microsoft.SqlServer.Management.Smo.Server(ServerName)
+					s.ConnectionContext.StatementTimeout = 100000
+					s.ConnectionContext.ConnectTimeout = 100000
+					s.ConnectionContext.LoginSecure = False
+					s.ConnectionContext.Login = "backup_user"
+					s.ConnectionContext.Password = "YOUR_PASSWORD"
+					s.ConnectionContext.Connect()
+					Dim sqlBackup12 As New Microsoft.SqlServer.Management.Smo.Backup
+					sqlBackup12.Devices.AddDevice(FileName, Microsoft.SqlServer.Management.Smo.DeviceType.File)
+					sqlBackup12.Database = DatabaseName
+					sqlBackup12.Action = Microsoft.SqlServer.Management.Smo.BackupActionType.Database
+					sqlBackup12.Initialize = True
+					sqlBackup12.PercentCompleteNotification = 1
+
+					AddHandler sqlBackup12.PercentComplete, AddressOf PercentComplete2012Backup
+					sqlBackup12.SqlBackup(s)
+
+				Catch ex As Exception
+					OperationText.Text = "Exception Error: " & ex.Message
+					System.Windows.Forms.Application.DoEvents()
+					MsgBox("Exception Error: " & ex.Message)
+				End Try
+			End If
+		End If
+
+		If ServerName <> "" And DatabaseName <> "" And FileName <> "" And Restoring Then
+			If ServerVersion = "2000" Then
+				Try
+					Me.Text = "Database Restore: " & DatabaseName
+					System.Windows.Forms.Application.DoEvents()
+
+					Dim s As New SQLDMO.SQLServer2Class
+					Dim objRestore As New SQLDMO.Restore2
+					Dim db As SQLDMO.Database2
+
+					s.LoginSecure = False
+					s.Login = "backup_user"
+					s.Password = "YOUR_PASSWORD"
+					s.Connect(ServerName, "backup_user", "YOUR_PASSWORD")
+
+					OperationText.Text = "Server: " & s.Name
+					System.Windows.Forms.Application.DoEvents()
+
+					db = s.Databases.Item(DatabaseName)
+
+					OperationText.Text = "Database: " & db.Name
+					System.Windows.Forms.Application.DoEvents()
+
+					Dim CPContainer As System.Runtime.InteropServices.UCOMIConnectionPointContainer
+					Dim CPoint As System.Runtime.InteropServices.UCOMIConnectionPoint
+					Dim CPGuid As System.Guid
+					Dim CPCookie As Integer
+					Dim restoreComplete As RestoreSink
+
+					CPContainer = objRestore
+					restoreComplete = New RestoreSink()
+					CPGuid = New System.Guid("10023206-E260-11CF-AE68-00AA004A34D5")
+					CPContainer.FindConnectionPoint(CPGuid, CPoint)
+					CPoint.Advise(restoreComplete, CPCookie)
+
+
+					objRestore.Database = db.Name
+					objRestore.Files = FileName
+					objRestore.PercentCompleteNotification = 1
+					' ReplaceDatabase overwrites the existing database. LastRestore leaves the
+					' database recovered and usable after the restore.
+					objRestore.ReplaceDatabase = True
+					objRestore.LastRestore = True
+
+					Dim m_strPrimaryMDF As String
+					Dim m_strDBName As String
+					Dim m_strRelocate As String
+					Dim strRelocate As String
+					Dim r As SQLDMO.QueryResults
+					Dim strTemp As String
+
+					' The 2000 path always relocates files to this fixed data folder, whatever the
+					' server's own setting is.
+					m_strPrimaryMDF = "C:\Program Files\Microsoft SQL Server\MSSQL\Data"
+					m_strDBName = db.Name
+					strRelocate = ""
+
+					' Column 1 of the file list is the logical name and column 2 is the physical
+					' name. Rows are numbered from 1.
+					r = objRestore.ReadFileList(s)
+
+					For k = 1 To r.Rows
+
+						strTemp = UCase$(CStr(r.GetColumnString(k, 2)))
+
+						' The first data file keeps the plain name and later ones get a counter.
+						' For a database named Sales with two .mdf files and one .ldf file, the
+						' targets are Sales.mdf, Sales_1.mdf and Sales.ldf.
+						If InStr(1, strTemp, ".MDF") > 0 Then ' mdf
+							strTemp = m_strPrimaryMDF & "\" & m_strDBName
+							strTemp = strTemp & IIf(j1 = 0, ".mdf", "_" & CStr(j1) & ".mdf")
+							m_strRelocate = Trim$(r.GetColumnString(k, 1))
+							j1 = j1 + 1
+						ElseIf InStr(1, strTemp, ".LDF") > 0 Then ' ldf
+							strTemp = m_strPrimaryMDF & "\" & m_strDBName
+							strTemp = strTemp & IIf(j2 = 0, ".ldf", "_" & CStr(j2) & ".ldf")
+							m_strRelocate = Trim$(r.GetColumnString(k, 1))
+							j2 = j2 + 1
+						End If
+
+						' Builds the relocation list as "[logical],[physical]," pairs, one pair
+						' per file.
+						strRelocate = strRelocate & "[" & m_strRelocate & "],[" & strTemp & "],"
+					Next
+
+					' Removes the trailing comma. This assumes the file list returned at least one
+					' row.
+					strRelocate = Mid$(strRelocate, 1, Len(strRelocate) - 1)
+					objRestore.RelocateFiles = CStr(strRelocate)
+
+					objRestore.SQLRestore(s)
+
+					CPoint.Unadvise(CPCookie)
+					CPoint = Nothing
+					CPContainer = Nothing
+					restoreComplete = Nothing
+
+					s.DisConnect()
+
+					objRestore = Nothing
+					s = Nothing
+
+				Catch ex As System.Runtime.InteropServices.COMException
+					OperationText.Text = "Exception Error: " & ex.Message
+					System.Windows.Forms.Application.DoEvents()
+					MsgBox("Exception Error: " & ex.Message)
+				Catch ex As Exception
+					OperationText.Text = "Exception Error: " & ex.Message
+					System.Windows.Forms.Application.DoEvents()
+					MsgBox("Exception Error: " & ex.Message)
+				End Try
+			ElseIf ServerVersion = "2008" Then
+				' This branch has no Try. A failure here escapes the Shown handler, and the form
+				' is not closed.
+				Me.Text = "Database Restore: " & DatabaseName
+				System.Windows.Forms.Application.DoEvents()
+
+				Dim s As Microsoft.SqlServer.Management.Smo.Server
+				s = New Microsoft.SqlServer.Management.Smo.Server(ServerName)
+				s.ConnectionContext.StatementTimeout = 100000
+				s.ConnectionContext.ConnectTimeout = 100000
+				s.ConnectionContext.LoginSecure = False
+				s.ConnectionContext.Login = "backup_user"
+				s.ConnectionContext.Password = "YOUR_PASSWORD"
+				s.ConnectionContext.Connect()
+
+				Dim db As Microsoft.SqlServer.Management.Smo.Database
+				db = s.Databases(DatabaseName)
+				' The target folder comes from the database that already exists on the server. If
+				' no database with that name exists, db is Nothing and this line fails.
+				Dim primaryPath As String = db.PrimaryFilePath
+				s.ConnectionContext.Disconnect()
+				s.ConnectionContext.Connect()
+
+				Dim sqlRestore8 As New Microsoft.SqlServer.Management.Smo.Restore
+				sqlRestore8.Devices.AddDevice(FileName, Microsoft.SqlServer.Management.Smo.DeviceType.File)
+				sqlRestore8.Database = DatabaseName
+
+				sqlRestore8.ReplaceDatabase = True
+
+				sqlRestore8.PercentCompleteNotification = 1
+				AddHandler sqlRestore8.PercentComplete, AddressOf PercentComplete2008Restore
+
+				Dim reSult As DataTable = sqlRestore8.ReadFileList(s)
+				' A Nothing filter returns every row of the file list.
+				Dim rows As DataRow() = reSult.Select(Nothing)
+				For Each rw As DataRow In rows
+					Dim m_strPrimaryMDF As String = UCase$(rw("LogicalName").ToString)
+					Dim m_strRelocateMDF As String = UCase$(rw("PhysicalName").ToString)
+					' The file type is recognised by the uppercased extension of the physical
+					' name. Files with neither .MDF nor .LDF are not relocated.
+					If InStr(1, m_strRelocateMDF, ".MDF") > 0 Then
+						sqlRestore8.RelocateFiles.Add(New Microsoft.SqlServer.Management.Smo.RelocateFile(m_strPrimaryMDF, primaryPath & "\" & DatabaseName & ".mdf"))
+					ElseIf InStr(1, m_strRelocateMDF, ".LDF") > 0 Then
+						sqlRestore8.RelocateFiles.Add(New Microsoft.SqlServer.Management.Smo.RelocateFile(m_strPrimaryMDF, primaryPath & "\" & DatabaseName & ".ldf"))
+					End If
+				Next
+
+				sqlRestore8.SqlRestore(s)
+
+			ElseIf ServerVersion = "2012" Then
+				Me.Text = "Database Restore: " & DatabaseName
+				System.Windows.Forms.Application.DoEvents()
+
+				Dim s As Microsoft.SqlServer.Management.Smo.Server
+				s = New Microsoft.SqlServer.Management.Smo.Server(ServerName)
+				s.ConnectionContext.StatementTimeout = 100000
+				s.ConnectionContext.ConnectTimeout = 100000
+				s.ConnectionContext.LoginSecure = False
+				s.ConnectionContext.Login = "backup_user"
+				s.ConnectionContext.Password = "YOUR_PASSWORD"
+				s.ConnectionContext.Connect()
+
+				Dim db As Microsoft.SqlServer.Management.Smo.Database
+				db = s.Databases(DatabaseName)
+				Dim primaryPath As String = db.PrimaryFilePath
+				s.ConnectionContext.Disconnect()
+				s.ConnectionContext.Connect()
+
+				Dim sqlRestore12 As New Microsoft.SqlServer.Management.Smo.Restore
+				sqlRestore12.Devices.AddDevice(FileName, Microsoft.SqlServer.Management.Smo.DeviceType.File)
+				sqlRestore12.Database = DatabaseName
+
+				sqlRestore12.ReplaceDatabase = True
+
+				sqlRestore12.PercentCompleteNotification = 1
+				AddHandler sqlRestore12.PercentComplete, AddressOf PercentComplete2012Restore
+
+				Dim reSult As DataTable = sqlRestore12.ReadFileList(s)
+				Dim rows As DataRow() = reSult.Select(Nothing)
+				For Each rw As DataRow In rows
+					Dim m_strPrimaryMDF As String = UCase$(rw("LogicalName").ToString)
+					Dim m_strRelocateMDF As String = UCase$(rw("PhysicalName").ToString)
+					If InStr(1, m_strRelocateMDF, ".MDF") > 0 Then
+						sqlRestore12.RelocateFiles.Add(New Microsoft.SqlServer.Management.Smo.RelocateFile(m_strPrimaryMDF, primaryPath & "\" & DatabaseName & ".mdf"))
+					ElseIf InStr(1, m_strRelocateMDF, ".LDF") > 0 Then
+						sqlRestore12.RelocateFiles.Add(New Microsoft.SqlServer.Management.Smo.RelocateFile(m_strPrimaryMDF, primaryPath & "\" & DatabaseName & ".ldf"))
+					End If
+				Next
+
+				sqlRestore12.SqlRestore(s)
+
+			End If
+		End If
+
+
+		' Closing the only form ends the application once the single operation is done.
+		Me.Close()
+	End Sub
+
+	''' <summary>
+	''' Shown is used rather than Load so that the window is visible before the blocking work
+	''' starts.
+	''' </summary>
+	Private Sub Form1_Shown(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Shown
+		PerformBackup()
+	End Sub
+
+	Public Sub PercentComplete2008Backup(ByVal sender As Object, ByVal e As Microsoft.SqlServer.Management.Smo.PercentCompleteEventArgs)
+
+		OperationText.Text = "Backup " & DatabaseName & " " & e.Percent.ToString & "%"
+		' e.Percent runs from 0 to 100, which matches the progress bar's default Maximum.
+		ProgressBar.Value = e.Percent
+		System.Windows.Forms.Application.DoEvents()
+	End Sub
+
+	Public Sub PercentComplete2008Restore(ByVal sender As Object, ByVal e As Microsoft.SqlServer.Management.Smo.PercentCompleteEventArgs)
+
+		OperationText.Text = "Restore " & DatabaseName & " " & e.Percent.ToString & "%"
+		ProgressBar.Value = e.Percent
+		System.Windows.Forms.Application.DoEvents()
+	End Sub
+
+	Public Sub PercentComplete2012Backup(ByVal sender As Object, ByVal e As Microsoft.SqlServer.Management.Smo.PercentCompleteEventArgs)
+
+		OperationText.Text = "Backup " & DatabaseName & " " & e.Percent.ToString & "%"
+		ProgressBar.Value = e.Percent
+		System.Windows.Forms.Application.DoEvents()
+	End Sub
+
+	Public Sub PercentComplete2012Restore(ByVal sender As Object, ByVal e As Microsoft.SqlServer.Management.Smo.PercentCompleteEventArgs)
+
+		OperationText.Text = "Restore " & DatabaseName & " " & e.Percent.ToString & "%"
+		ProgressBar.Value = e.Percent
+		System.Windows.Forms.Application.DoEvents()
+	End Sub
+
+End Class
