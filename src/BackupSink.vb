@@ -1,0 +1,18 @@
+''' <summary>
+''' Receives the progress of a SQL-DMO backup through its connection point and shows it in the
+''' running window.
+''' </summary>
+Public Class BackupSink
+	Implements SQLDMO.BackupSink
+
+	Public Sub PercentComplete(ByVal Message As String, ByVal Percent As Integer) Implements SQLDMO.BackupSink.PercentComplete
+		Form1.OperationText.Text = Message
+		Form1.ProgressBar.Value = Percent
+		System.Windows.Forms.Application.DoEvents()
+	End Sub
+
+	Public Sub Complete(ByVal Message As String) Implements SQLDMO.BackupSink.Complete
+		Form1.OperationText.Text = Message
+	End Sub
+
+End Class
