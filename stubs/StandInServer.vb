@@ -3,7 +3,7 @@
 Namespace SqlServerStandIn
 
 	''' <summary>
-	''' A file of a database: its logical name, its path on the server and its size in bytes.
+	''' A file of a database: its logical name, its path on the server and, in a backup, its size in bytes.
 	''' </summary>
 	Friend Class DatabaseFile
 		Public LogicalName As String
@@ -44,7 +44,7 @@ Namespace SqlServerStandIn
 		Public Function DatabaseFiles(ByVal database As String) As List(Of DatabaseFile)
 			If Not File.Exists(Catalog(database)) Then Return Nothing
 			Return File.ReadAllLines(Catalog(database)).Where(Function(line) line <> "").Select(Function(line) line.Split(vbTab)).Select(Function(p) New DatabaseFile With {
-				.LogicalName = p(0), .PhysicalName = p(1), .Length = New FileInfo(MapPath(p(1))).Length}).ToList()
+				.LogicalName = p(0), .PhysicalName = p(1)}).ToList()
 		End Function
 
 		''' <summary>
@@ -54,6 +54,7 @@ Namespace SqlServerStandIn
 		Public Sub Backup(ByVal database As String, ByVal backupFile As String, ByVal notification As Integer, ByVal report As Action(Of Integer))
 			Dim files As List(Of DatabaseFile) = DatabaseFiles(database)
 			If files Is Nothing Then Throw New IOException("Database " & database & " does not exist on server " & Name & ".")
+			files.ForEach(Sub(f) f.Length = New FileInfo(MapPath(f.PhysicalName)).Length)
 			Dim progress As New Progress(files.Sum(Function(f) f.Length), notification, report)
 			Using writer As New BinaryWriter(Create(backupFile))
 				writer.Write(files.Count)
