@@ -26,6 +26,13 @@ Namespace Microsoft.SqlServer.Management.Smo
 				Return New Database With {.PrimaryFilePath = primary.Substring(0, Math.Max(primary.LastIndexOf("\"c), 0))}
 			End Get
 		End Property
+
+		''' <summary>The folder of the master database's primary file.</summary>
+		Public ReadOnly Property MasterDBPath As String
+			Get
+				Return Databases("master").PrimaryFilePath
+			End Get
+		End Property
 	End Class
 
 	Public Class ServerConnection
@@ -89,7 +96,7 @@ Namespace Microsoft.SqlServer.Management.Smo
 		Public Initialize As Boolean
 
 		Public Sub SqlBackup(ByVal srv As Server)
-			srv.ConnectionContext.Connection.Backup(Database, Devices(0), PercentCompleteNotification, AddressOf OnPercentComplete)
+			srv.ConnectionContext.Connection.Backup(Database, Devices(0), Initialize, PercentCompleteNotification, AddressOf OnPercentComplete)
 		End Sub
 	End Class
 

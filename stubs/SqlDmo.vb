@@ -106,9 +106,10 @@ Namespace SQLDMO
 
 	Public Class Backup2
 		Inherits SinkConnectionPoint(Of BackupSink)
+		Public Initialize As Boolean
 
 		Public Sub SQLBackup(ByVal ServerObject As SQLServer2Class)
-			ServerObject.Connection.Backup(Database, Files, PercentCompleteNotification, Sub(percent) Sinks.Values.ToList().ForEach(Sub(sink) sink.PercentComplete(percent & " percent backed up.", percent)))
+			ServerObject.Connection.Backup(Database, Files, Initialize, PercentCompleteNotification, Sub(percent) Sinks.Values.ToList().ForEach(Sub(sink) sink.PercentComplete(percent & " percent backed up.", percent)))
 			Sinks.Values.ToList().ForEach(Sub(sink) sink.Complete("Backup of database " & Database & " complete."))
 		End Sub
 	End Class

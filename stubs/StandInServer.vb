@@ -48,15 +48,16 @@ Namespace SqlServerStandIn
 		End Function
 
 		''' <summary>
-		''' Writes every file of the database, after a list of the files, into the backup file,
-		''' overwriting it.
+		''' Writes every file of the database, after a list of the files, into the backup file:
+		''' overwriting it when initialize is set, else after the backups that it holds, of which a
+		''' restore reads the first.
 		''' </summary>
-		Public Sub Backup(ByVal database As String, ByVal backupFile As String, ByVal notification As Integer, ByVal report As Action(Of Integer))
+		Public Sub Backup(ByVal database As String, ByVal backupFile As String, ByVal initialize As Boolean, ByVal notification As Integer, ByVal report As Action(Of Integer))
 			Dim files As List(Of DatabaseFile) = DatabaseFiles(database)
 			If files Is Nothing Then Throw New IOException("Database " & database & " does not exist on server " & Name & ".")
 			files.ForEach(Sub(f) f.Length = New FileInfo(MapPath(f.PhysicalName)).Length)
 			Dim progress As New Progress(files.Sum(Function(f) f.Length), notification, report)
-			Using writer As New BinaryWriter(Create(backupFile))
+			Using writer As New BinaryWriter(Create(backupFile, If(initialize, FileMode.Create, FileMode.Append)))
 				writer.Write(files.Count)
 				For Each f As DatabaseFile In files
 					writer.Write(f.LogicalName)
@@ -110,10 +111,10 @@ Namespace SqlServerStandIn
 			Return Path.Combine(Folder, database & ".catalog")
 		End Function
 
-		Private Function Create(ByVal serverPath As String) As FileStream
+		Private Function Create(ByVal serverPath As String, Optional ByVal mode As FileMode = FileMode.Create) As FileStream
 			Dim local As String = MapPath(serverPath)
 			Directory.CreateDirectory(Path.GetDirectoryName(local))
-			Return File.Create(local)
+			Return New FileStream(local, mode)
 		End Function
 	End Class
 
