@@ -152,6 +152,7 @@ Public Class Form1
 
 					objBackup.Database = db.Name
 					objBackup.Files = FileName
+					objBackup.Initialize = True
 					' Raises a progress event for every 1 percent of completion.
 					objBackup.PercentCompleteNotification = 1
 
@@ -250,7 +251,6 @@ Public Class Form1
 
 					Dim s As New SQLDMO.SQLServer2Class
 					Dim objRestore As New SQLDMO.Restore2
-					Dim db As SQLDMO.Database2
 
 					s.LoginSecure = False
 					s.Login = "backup_user"
@@ -260,9 +260,7 @@ Public Class Form1
 					OperationText.Text = "Server: " & s.Name
 					System.Windows.Forms.Application.DoEvents()
 
-					db = s.Databases.Item(DatabaseName)
-
-					OperationText.Text = "Database: " & db.Name
+					OperationText.Text = "Database: " & DatabaseName
 					System.Windows.Forms.Application.DoEvents()
 
 					Dim CPContainer As System.Runtime.InteropServices.UCOMIConnectionPointContainer
@@ -278,7 +276,7 @@ Public Class Form1
 					CPoint.Advise(restoreComplete, CPCookie)
 
 
-					objRestore.Database = db.Name
+					objRestore.Database = DatabaseName
 					objRestore.Files = FileName
 					objRestore.PercentCompleteNotification = 1
 					' ReplaceDatabase overwrites the existing database. LastRestore leaves the
@@ -296,7 +294,7 @@ Public Class Form1
 					' The 2000 path always relocates files to this fixed data folder, whatever the
 					' server's own setting is.
 					m_strPrimaryMDF = "C:\Program Files\Microsoft SQL Server\MSSQL\Data"
-					m_strDBName = db.Name
+					m_strDBName = DatabaseName
 					strRelocate = ""
 
 					' Column 1 of the file list is the logical name and column 2 is the physical
@@ -320,10 +318,12 @@ Public Class Form1
 							strTemp = strTemp & IIf(j2 = 0, ".ldf", "_" & CStr(j2) & ".ldf")
 							m_strRelocate = Trim$(r.GetColumnString(k, 1))
 							j2 = j2 + 1
+						Else
+							Continue For
 						End If
 
 						' Builds the relocation list as "[logical],[physical]," pairs, one pair
-						' per file.
+						' per .mdf or .ldf file.
 						strRelocate = strRelocate & "[" & m_strRelocate & "],[" & strTemp & "],"
 					Next
 
@@ -354,96 +354,111 @@ Public Class Form1
 					MsgBox("Exception Error: " & ex.Message)
 				End Try
 			ElseIf ServerVersion = "2008" Then
-				' This branch has no Try. A failure here escapes the Shown handler, and the form
-				' is not closed.
-				Me.Text = "Database Restore: " & DatabaseName
-				System.Windows.Forms.Application.DoEvents()
+				Try
+					Me.Text = "Database Restore: " & DatabaseName
+					System.Windows.Forms.Application.DoEvents()
 
-				Dim s As Microsoft.SqlServer.Management.Smo.Server
-				s = New Microsoft.SqlServer.Management.Smo.Server(ServerName)
-				s.ConnectionContext.StatementTimeout = 100000
-				s.ConnectionContext.ConnectTimeout = 100000
-				s.ConnectionContext.LoginSecure = False
-				s.ConnectionContext.Login = "backup_user"
-				s.ConnectionContext.Password = "YOUR_PASSWORD"
-				s.ConnectionContext.Connect()
+					Dim s As Microsoft.SqlServer.Management.Smo.Server
+					s = New Microsoft.SqlServer.Management.Smo.Server(ServerName)
+					s.ConnectionContext.StatementTimeout = 100000
+					s.ConnectionContext.ConnectTimeout = 100000
+					s.ConnectionContext.LoginSecure = False
+					s.ConnectionContext.Login = "backup_user"
+					s.ConnectionContext.Password = "YOUR_PASSWORD"
+					s.ConnectionContext.Connect()
 
-				Dim db As Microsoft.SqlServer.Management.Smo.Database
-				db = s.Databases(DatabaseName)
-				' The target folder comes from the database that already exists on the server. If
-				' no database with that name exists, db is Nothing and this line fails.
-				Dim primaryPath As String = db.PrimaryFilePath
-				s.ConnectionContext.Disconnect()
-				s.ConnectionContext.Connect()
+					Dim db As Microsoft.SqlServer.Management.Smo.Database
+					db = s.Databases(DatabaseName)
+					' The target folder comes from the database that already exists on the server. If
+					' no database with that name exists, db is Nothing and the master database's
+					' folder is used.
+					Dim primaryPath As String = If(db Is Nothing, s.MasterDBPath, db.PrimaryFilePath)
+					s.ConnectionContext.Disconnect()
+					s.ConnectionContext.Connect()
 
-				Dim sqlRestore8 As New Microsoft.SqlServer.Management.Smo.Restore
-				sqlRestore8.Devices.AddDevice(FileName, Microsoft.SqlServer.Management.Smo.DeviceType.File)
-				sqlRestore8.Database = DatabaseName
+					Dim sqlRestore8 As New Microsoft.SqlServer.Management.Smo.Restore
+					sqlRestore8.Devices.AddDevice(FileName, Microsoft.SqlServer.Management.Smo.DeviceType.File)
+					sqlRestore8.Database = DatabaseName
 
-				sqlRestore8.ReplaceDatabase = True
+					sqlRestore8.ReplaceDatabase = True
 
-				sqlRestore8.PercentCompleteNotification = 1
-				AddHandler sqlRestore8.PercentComplete, AddressOf PercentComplete2008Restore
+					sqlRestore8.PercentCompleteNotification = 1
+					AddHandler sqlRestore8.PercentComplete, AddressOf PercentComplete2008Restore
 
-				Dim reSult As DataTable = sqlRestore8.ReadFileList(s)
-				' A Nothing filter returns every row of the file list.
-				Dim rows As DataRow() = reSult.Select(Nothing)
-				For Each rw As DataRow In rows
-					Dim m_strPrimaryMDF As String = UCase$(rw("LogicalName").ToString)
-					Dim m_strRelocateMDF As String = UCase$(rw("PhysicalName").ToString)
-					' The file type is recognised by the uppercased extension of the physical
-					' name. Files with neither .MDF nor .LDF are not relocated.
-					If InStr(1, m_strRelocateMDF, ".MDF") > 0 Then
-						sqlRestore8.RelocateFiles.Add(New Microsoft.SqlServer.Management.Smo.RelocateFile(m_strPrimaryMDF, primaryPath & "\" & DatabaseName & ".mdf"))
-					ElseIf InStr(1, m_strRelocateMDF, ".LDF") > 0 Then
-						sqlRestore8.RelocateFiles.Add(New Microsoft.SqlServer.Management.Smo.RelocateFile(m_strPrimaryMDF, primaryPath & "\" & DatabaseName & ".ldf"))
-					End If
-				Next
+					Dim reSult As DataTable = sqlRestore8.ReadFileList(s)
+					' A Nothing filter returns every row of the file list.
+					Dim rows As DataRow() = reSult.Select(Nothing)
+					For Each rw As DataRow In rows
+						Dim m_strPrimaryMDF As String = UCase$(rw("LogicalName").ToString)
+						Dim m_strRelocateMDF As String = UCase$(rw("PhysicalName").ToString)
+						' The file type is recognised by the uppercased extension of the physical
+						' name. Files with neither .MDF nor .LDF are not relocated.
+						If InStr(1, m_strRelocateMDF, ".MDF") > 0 Then
+							sqlRestore8.RelocateFiles.Add(New Microsoft.SqlServer.Management.Smo.RelocateFile(m_strPrimaryMDF, primaryPath & "\" & DatabaseName & IIf(j1 = 0, ".mdf", "_" & CStr(j1) & ".mdf")))
+							j1 = j1 + 1
+						ElseIf InStr(1, m_strRelocateMDF, ".LDF") > 0 Then
+							sqlRestore8.RelocateFiles.Add(New Microsoft.SqlServer.Management.Smo.RelocateFile(m_strPrimaryMDF, primaryPath & "\" & DatabaseName & IIf(j2 = 0, ".ldf", "_" & CStr(j2) & ".ldf")))
+							j2 = j2 + 1
+						End If
+					Next
 
-				sqlRestore8.SqlRestore(s)
+					sqlRestore8.SqlRestore(s)
 
+				Catch ex As Exception
+					OperationText.Text = "Exception Error: " & ex.Message
+					System.Windows.Forms.Application.DoEvents()
+					MsgBox("Exception Error: " & ex.Message)
+				End Try
 			ElseIf ServerVersion = "2012" Then
-				Me.Text = "Database Restore: " & DatabaseName
-				System.Windows.Forms.Application.DoEvents()
+				Try
+					Me.Text = "Database Restore: " & DatabaseName
+					System.Windows.Forms.Application.DoEvents()
 
-				Dim s As Microsoft.SqlServer.Management.Smo.Server
-				s = New Microsoft.SqlServer.Management.Smo.Server(ServerName)
-				s.ConnectionContext.StatementTimeout = 100000
-				s.ConnectionContext.ConnectTimeout = 100000
-				s.ConnectionContext.LoginSecure = False
-				s.ConnectionContext.Login = "backup_user"
-				s.ConnectionContext.Password = "YOUR_PASSWORD"
-				s.ConnectionContext.Connect()
+					Dim s As Microsoft.SqlServer.Management.Smo.Server
+					s = New Microsoft.SqlServer.Management.Smo.Server(ServerName)
+					s.ConnectionContext.StatementTimeout = 100000
+					s.ConnectionContext.ConnectTimeout = 100000
+					s.ConnectionContext.LoginSecure = False
+					s.ConnectionContext.Login = "backup_user"
+					s.ConnectionContext.Password = "YOUR_PASSWORD"
+					s.ConnectionContext.Connect()
 
-				Dim db As Microsoft.SqlServer.Management.Smo.Database
-				db = s.Databases(DatabaseName)
-				Dim primaryPath As String = db.PrimaryFilePath
-				s.ConnectionContext.Disconnect()
-				s.ConnectionContext.Connect()
+					Dim db As Microsoft.SqlServer.Management.Smo.Database
+					db = s.Databases(DatabaseName)
+					Dim primaryPath As String = If(db Is Nothing, s.MasterDBPath, db.PrimaryFilePath)
+					s.ConnectionContext.Disconnect()
+					s.ConnectionContext.Connect()
 
-				Dim sqlRestore12 As New Microsoft.SqlServer.Management.Smo.Restore
-				sqlRestore12.Devices.AddDevice(FileName, Microsoft.SqlServer.Management.Smo.DeviceType.File)
-				sqlRestore12.Database = DatabaseName
+					Dim sqlRestore12 As New Microsoft.SqlServer.Management.Smo.Restore
+					sqlRestore12.Devices.AddDevice(FileName, Microsoft.SqlServer.Management.Smo.DeviceType.File)
+					sqlRestore12.Database = DatabaseName
 
-				sqlRestore12.ReplaceDatabase = True
+					sqlRestore12.ReplaceDatabase = True
 
-				sqlRestore12.PercentCompleteNotification = 1
-				AddHandler sqlRestore12.PercentComplete, AddressOf PercentComplete2012Restore
+					sqlRestore12.PercentCompleteNotification = 1
+					AddHandler sqlRestore12.PercentComplete, AddressOf PercentComplete2012Restore
 
-				Dim reSult As DataTable = sqlRestore12.ReadFileList(s)
-				Dim rows As DataRow() = reSult.Select(Nothing)
-				For Each rw As DataRow In rows
-					Dim m_strPrimaryMDF As String = UCase$(rw("LogicalName").ToString)
-					Dim m_strRelocateMDF As String = UCase$(rw("PhysicalName").ToString)
-					If InStr(1, m_strRelocateMDF, ".MDF") > 0 Then
-						sqlRestore12.RelocateFiles.Add(New Microsoft.SqlServer.Management.Smo.RelocateFile(m_strPrimaryMDF, primaryPath & "\" & DatabaseName & ".mdf"))
-					ElseIf InStr(1, m_strRelocateMDF, ".LDF") > 0 Then
-						sqlRestore12.RelocateFiles.Add(New Microsoft.SqlServer.Management.Smo.RelocateFile(m_strPrimaryMDF, primaryPath & "\" & DatabaseName & ".ldf"))
-					End If
-				Next
+					Dim reSult As DataTable = sqlRestore12.ReadFileList(s)
+					Dim rows As DataRow() = reSult.Select(Nothing)
+					For Each rw As DataRow In rows
+						Dim m_strPrimaryMDF As String = UCase$(rw("LogicalName").ToString)
+						Dim m_strRelocateMDF As String = UCase$(rw("PhysicalName").ToString)
+						If InStr(1, m_strRelocateMDF, ".MDF") > 0 Then
+							sqlRestore12.RelocateFiles.Add(New Microsoft.SqlServer.Management.Smo.RelocateFile(m_strPrimaryMDF, primaryPath & "\" & DatabaseName & IIf(j1 = 0, ".mdf", "_" & CStr(j1) & ".mdf")))
+							j1 = j1 + 1
+						ElseIf InStr(1, m_strRelocateMDF, ".LDF") > 0 Then
+							sqlRestore12.RelocateFiles.Add(New Microsoft.SqlServer.Management.Smo.RelocateFile(m_strPrimaryMDF, primaryPath & "\" & DatabaseName & IIf(j2 = 0, ".ldf", "_" & CStr(j2) & ".ldf")))
+							j2 = j2 + 1
+						End If
+					Next
 
-				sqlRestore12.SqlRestore(s)
+					sqlRestore12.SqlRestore(s)
 
+				Catch ex As Exception
+					OperationText.Text = "Exception Error: " & ex.Message
+					System.Windows.Forms.Application.DoEvents()
+					MsgBox("Exception Error: " & ex.Message)
+				End Try
 			End If
 		End If
 
