@@ -16,12 +16,12 @@ Public Class Form1
 
 	Public Sub PerformBackup()
 		Dim k As Integer
-		Dim myStr() As String
-		Dim j1 As Integer
-		Dim j2 As Integer
+		Dim tokens() As String
+		Dim mdfCount As Integer
+		Dim ldfCount As Integer
 
-		j1 = 0
-		j2 = 0
+		mdfCount = 0
+		ldfCount = 0
 
 		ServerName = ""
 		DatabaseName = ""
@@ -34,15 +34,15 @@ Public Class Form1
 
 		' Arguments are split on single spaces, so a value cannot contain a space. Repeated spaces
 		' give empty tokens, which the empty Case ignores.
-		myStr = Split(Command(), " ")
-		For k = LBound(myStr) To UBound(myStr)
+		tokens = Split(Command(), " ")
+		For k = LBound(tokens) To UBound(tokens)
 			' Switches are matched case-insensitively.
-			Select Case LCase(myStr(k))
+			Select Case LCase(tokens(k))
 				Case "/f"
 					' When the switch is the last token, k is not advanced, so the check below
 					' sees the switch itself and also reports the value as invalid. The field
 					' stays unchanged.
-					If k = UBound(myStr) Then
+					If k = UBound(tokens) Then
 						MsgBox("Backup file name was not specified (/f)")
 					Else
 						' Advancing the loop variable makes the next pass skip the value token.
@@ -50,43 +50,43 @@ Public Class Form1
 					End If
 					' A value starting with - or / is taken to be another switch and is rejected.
 					' The field keeps its earlier value.
-					If Strings.Left(myStr(k), 1) = "-" Or Strings.Left(myStr(k), 1) = "/" Then
+					If Strings.Left(tokens(k), 1) = "-" Or Strings.Left(tokens(k), 1) = "/" Then
 						MsgBox("Invalid filename")
 					Else
-						FileName = myStr(k)
+						FileName = tokens(k)
 					End If
 				Case "/s"
-					If k = UBound(myStr) Then
+					If k = UBound(tokens) Then
 						MsgBox("Server name was not specified (/s)")
 					Else
 						k = k + 1
 					End If
-					If Strings.Left(myStr(k), 1) = "-" Or Strings.Left(myStr(k), 1) = "/" Then
+					If Strings.Left(tokens(k), 1) = "-" Or Strings.Left(tokens(k), 1) = "/" Then
 						MsgBox("Invalid server name")
 					Else
-						ServerName = myStr(k)
+						ServerName = tokens(k)
 					End If
 				Case "/d"
-					If k = UBound(myStr) Then
+					If k = UBound(tokens) Then
 						MsgBox("Database name was not specified (/d)")
 					Else
 						k = k + 1
 					End If
-					If Strings.Left(myStr(k), 1) = "-" Or Strings.Left(myStr(k), 1) = "/" Then
+					If Strings.Left(tokens(k), 1) = "-" Or Strings.Left(tokens(k), 1) = "/" Then
 						MsgBox("Invalid database name")
 					Else
-						DatabaseName = myStr(k)
+						DatabaseName = tokens(k)
 					End If
 				Case "/v"
-					If k = UBound(myStr) Then
+					If k = UBound(tokens) Then
 						MsgBox("Version was not specified (/v)")
 					Else
 						k = k + 1
 					End If
-					If Strings.Left(myStr(k), 1) = "-" Or Strings.Left(myStr(k), 1) = "/" Then
+					If Strings.Left(tokens(k), 1) = "-" Or Strings.Left(tokens(k), 1) = "/" Then
 						MsgBox("Invalid version number")
 					Else
-						ServerVersion = myStr(k)
+						ServerVersion = tokens(k)
 					End If
 				Case "/b"
 					BackingUp = True
@@ -94,7 +94,7 @@ Public Class Form1
 					Restoring = True
 				Case ""
 				Case Else
-					MsgBox("Invalid argument: " & myStr(k))
+					MsgBox("Invalid argument: " & tokens(k))
 			End Select
 		Next k
 
@@ -284,17 +284,15 @@ Public Class Form1
 					objRestore.ReplaceDatabase = True
 					objRestore.LastRestore = True
 
-					Dim m_strPrimaryMDF As String
-					Dim m_strDBName As String
-					Dim m_strRelocate As String
+					Dim strDataFolder As String
+					Dim strLogicalName As String
 					Dim strRelocate As String
 					Dim r As SQLDMO.QueryResults
 					Dim strTemp As String
 
 					' The 2000 path always relocates files to this fixed data folder, whatever the
 					' server's own setting is.
-					m_strPrimaryMDF = "C:\Program Files\Microsoft SQL Server\MSSQL\Data"
-					m_strDBName = DatabaseName
+					strDataFolder = "C:\Program Files\Microsoft SQL Server\MSSQL\Data"
 					strRelocate = ""
 
 					' Column 1 of the file list is the logical name and column 2 is the physical
@@ -303,34 +301,34 @@ Public Class Form1
 
 					For k = 1 To r.Rows
 
-						strTemp = UCase$(CStr(r.GetColumnString(k, 2)))
+						strTemp = UCase$(r.GetColumnString(k, 2))
 
 						' The first data file keeps the plain name and later ones get a counter.
 						' For a database named Sales with two .mdf files and one .ldf file, the
 						' targets are Sales.mdf, Sales_1.mdf and Sales.ldf.
 						If InStr(1, strTemp, ".MDF") > 0 Then ' mdf
-							strTemp = m_strPrimaryMDF & "\" & m_strDBName
-							strTemp = strTemp & IIf(j1 = 0, ".mdf", "_" & CStr(j1) & ".mdf")
-							m_strRelocate = Trim$(r.GetColumnString(k, 1))
-							j1 = j1 + 1
+							strTemp = strDataFolder & "\" & DatabaseName
+							strTemp = strTemp & IIf(mdfCount = 0, ".mdf", "_" & CStr(mdfCount) & ".mdf")
+							strLogicalName = Trim$(r.GetColumnString(k, 1))
+							mdfCount = mdfCount + 1
 						ElseIf InStr(1, strTemp, ".LDF") > 0 Then ' ldf
-							strTemp = m_strPrimaryMDF & "\" & m_strDBName
-							strTemp = strTemp & IIf(j2 = 0, ".ldf", "_" & CStr(j2) & ".ldf")
-							m_strRelocate = Trim$(r.GetColumnString(k, 1))
-							j2 = j2 + 1
+							strTemp = strDataFolder & "\" & DatabaseName
+							strTemp = strTemp & IIf(ldfCount = 0, ".ldf", "_" & CStr(ldfCount) & ".ldf")
+							strLogicalName = Trim$(r.GetColumnString(k, 1))
+							ldfCount = ldfCount + 1
 						Else
 							Continue For
 						End If
 
 						' Builds the relocation list as "[logical],[physical]," pairs, one pair
 						' per .mdf or .ldf file.
-						strRelocate = strRelocate & "[" & m_strRelocate & "],[" & strTemp & "],"
+						strRelocate = strRelocate & "[" & strLogicalName & "],[" & strTemp & "],"
 					Next
 
 					' Removes the trailing comma. This assumes the file list returned at least one
 					' row.
 					strRelocate = Mid$(strRelocate, 1, Len(strRelocate) - 1)
-					objRestore.RelocateFiles = CStr(strRelocate)
+					objRestore.RelocateFiles = strRelocate
 
 					objRestore.SQLRestore(s)
 
@@ -385,20 +383,19 @@ Public Class Form1
 					sqlRestore8.PercentCompleteNotification = 1
 					AddHandler sqlRestore8.PercentComplete, AddressOf PercentComplete2008Restore
 
-					Dim reSult As DataTable = sqlRestore8.ReadFileList(s)
+					Dim fileList As DataTable = sqlRestore8.ReadFileList(s)
 					' A Nothing filter returns every row of the file list.
-					Dim rows As DataRow() = reSult.Select(Nothing)
-					For Each rw As DataRow In rows
-						Dim m_strPrimaryMDF As String = UCase$(rw("LogicalName").ToString)
-						Dim m_strRelocateMDF As String = UCase$(rw("PhysicalName").ToString)
+					For Each rw As DataRow In fileList.Select(Nothing)
+						Dim logicalName As String = UCase$(rw("LogicalName").ToString)
+						Dim physicalName As String = UCase$(rw("PhysicalName").ToString)
 						' The file type is recognised by the uppercased extension of the physical
 						' name. Files with neither .MDF nor .LDF are not relocated.
-						If InStr(1, m_strRelocateMDF, ".MDF") > 0 Then
-							sqlRestore8.RelocateFiles.Add(New Microsoft.SqlServer.Management.Smo.RelocateFile(m_strPrimaryMDF, primaryPath & "\" & DatabaseName & IIf(j1 = 0, ".mdf", "_" & CStr(j1) & ".mdf")))
-							j1 = j1 + 1
-						ElseIf InStr(1, m_strRelocateMDF, ".LDF") > 0 Then
-							sqlRestore8.RelocateFiles.Add(New Microsoft.SqlServer.Management.Smo.RelocateFile(m_strPrimaryMDF, primaryPath & "\" & DatabaseName & IIf(j2 = 0, ".ldf", "_" & CStr(j2) & ".ldf")))
-							j2 = j2 + 1
+						If InStr(1, physicalName, ".MDF") > 0 Then
+							sqlRestore8.RelocateFiles.Add(New Microsoft.SqlServer.Management.Smo.RelocateFile(logicalName, primaryPath & "\" & DatabaseName & IIf(mdfCount = 0, ".mdf", "_" & CStr(mdfCount) & ".mdf")))
+							mdfCount = mdfCount + 1
+						ElseIf InStr(1, physicalName, ".LDF") > 0 Then
+							sqlRestore8.RelocateFiles.Add(New Microsoft.SqlServer.Management.Smo.RelocateFile(logicalName, primaryPath & "\" & DatabaseName & IIf(ldfCount = 0, ".ldf", "_" & CStr(ldfCount) & ".ldf")))
+							ldfCount = ldfCount + 1
 						End If
 					Next
 
@@ -438,17 +435,16 @@ Public Class Form1
 					sqlRestore12.PercentCompleteNotification = 1
 					AddHandler sqlRestore12.PercentComplete, AddressOf PercentComplete2012Restore
 
-					Dim reSult As DataTable = sqlRestore12.ReadFileList(s)
-					Dim rows As DataRow() = reSult.Select(Nothing)
-					For Each rw As DataRow In rows
-						Dim m_strPrimaryMDF As String = UCase$(rw("LogicalName").ToString)
-						Dim m_strRelocateMDF As String = UCase$(rw("PhysicalName").ToString)
-						If InStr(1, m_strRelocateMDF, ".MDF") > 0 Then
-							sqlRestore12.RelocateFiles.Add(New Microsoft.SqlServer.Management.Smo.RelocateFile(m_strPrimaryMDF, primaryPath & "\" & DatabaseName & IIf(j1 = 0, ".mdf", "_" & CStr(j1) & ".mdf")))
-							j1 = j1 + 1
-						ElseIf InStr(1, m_strRelocateMDF, ".LDF") > 0 Then
-							sqlRestore12.RelocateFiles.Add(New Microsoft.SqlServer.Management.Smo.RelocateFile(m_strPrimaryMDF, primaryPath & "\" & DatabaseName & IIf(j2 = 0, ".ldf", "_" & CStr(j2) & ".ldf")))
-							j2 = j2 + 1
+					Dim fileList As DataTable = sqlRestore12.ReadFileList(s)
+					For Each rw As DataRow In fileList.Select(Nothing)
+						Dim logicalName As String = UCase$(rw("LogicalName").ToString)
+						Dim physicalName As String = UCase$(rw("PhysicalName").ToString)
+						If InStr(1, physicalName, ".MDF") > 0 Then
+							sqlRestore12.RelocateFiles.Add(New Microsoft.SqlServer.Management.Smo.RelocateFile(logicalName, primaryPath & "\" & DatabaseName & IIf(mdfCount = 0, ".mdf", "_" & CStr(mdfCount) & ".mdf")))
+							mdfCount = mdfCount + 1
+						ElseIf InStr(1, physicalName, ".LDF") > 0 Then
+							sqlRestore12.RelocateFiles.Add(New Microsoft.SqlServer.Management.Smo.RelocateFile(logicalName, primaryPath & "\" & DatabaseName & IIf(ldfCount = 0, ".ldf", "_" & CStr(ldfCount) & ".ldf")))
+							ldfCount = ldfCount + 1
 						End If
 					Next
 
